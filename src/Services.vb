@@ -70,8 +70,8 @@ Public Class Services
 
         Console.WriteLine("Deleteing Old Files...")
 
-        ' Drops one trailing backslash so the later Path & "\..." joins never produce a doubled
-        ' separator. For example, "C:\Out\" becomes "C:\Out".
+        ' Drops one trailing backslash so the later Path & "/..." joins never put two separators in
+        ' a row. For example, "C:\Out\" becomes "C:\Out".
         If Path.Length > 0 Then
             If Path.Chars(Path.Length - 1) = "\" Then Path = Path.Remove(Path.Length - 1, 1)
         End If
@@ -324,7 +324,7 @@ Public Class Services
         ' The catalog is serialized whole with BinaryFormatter, and FileMode.Create replaces any
         ' file of that name. It is written before the course files, which are built from the
         ' arrays now in mCatalog.
-        mFile = New System.IO.FileStream(Path & "\CATALOG.8X", System.IO.FileMode.Create, System.IO.FileAccess.Write, System.IO.FileShare.None)
+        mFile = New System.IO.FileStream(Path & "/CATALOG.8X", System.IO.FileMode.Create, System.IO.FileAccess.Write, System.IO.FileShare.None)
         formatter.Serialize(mFile, mCatalog)
         mFile.Close()
 
@@ -341,7 +341,7 @@ Public Class Services
                     ' Several courses can list the same locality. This file is written only at the
                     ' end of the block, so if it already exists the locality was built earlier in
                     ' this run. Each locality is therefore built once.
-                    If Not System.IO.File.Exists(Path & "\LC" & CStr(LC8XId) & ".8X") Then
+                    If Not System.IO.File.Exists(Path & "/LC" & CStr(LC8XId) & ".8X") Then
                         ' Holds every content row of this localized course in one store, keyed "k"
                         ' & Id. Questions, blocks, movies, topics, groups and bullet lists all
                         ' share it. If an Id appears in two tables, the row loaded first is kept,
@@ -574,8 +574,8 @@ Public Class Services
                                         ' <Path>\SpanishContent\MP3 under the name
                                         ' <Id>_<Version>.mp3. For example, Id 42 at version 3
                                         ' gives 42_3.mp3 in both folders.
-                                        Dim FolderBase1 As String = Path & "\EnglishContent\MP3\"
-                                        Dim FolderBase2 As String = Path & "\SpanishContent\MP3\"
+                                        Dim FolderBase1 As String = Path & "/EnglishContent/MP3/"
+                                        Dim FolderBase2 As String = Path & "/SpanishContent/MP3/"
                                         Dim strId As String = CStr(rsfxBulletLists("Id"))
                                         Dim FileName As String = strId & "_" & TempfxBulletList.Version & ".mp3"
                                         Dim Asset As System.IO.FileStream
@@ -1060,7 +1060,7 @@ Public Class Services
                                         ' Images are keyed by Id alone. A file already written for
                                         ' another localized course in this run is kept and not
                                         ' rewritten.
-                                        If Not System.IO.File.Exists(Path & "\Images\" & strFileName) Then
+                                        If Not System.IO.File.Exists(Path & "/Images/" & strFileName) Then
                                             Dim bteGraphic As Byte()
                                             bteGraphic = rsGraphics("GraphicData")
                                             Dim s As New System.IO.MemoryStream(bteGraphic)
@@ -1068,7 +1068,7 @@ Public Class Services
                                             ' The file is created before decoding or copying. When
                                             ' either step fails, the message is printed and the
                                             ' created file stays in place.
-                                            raw = New System.IO.FileStream(Path & "\Images\" & strFileName, System.IO.FileMode.Create)
+                                            raw = New System.IO.FileStream(Path & "/Images/" & strFileName, System.IO.FileMode.Create)
                                             If strExtension <> ".png" Then
                                                 Try
                                                     Dim bp As Bitmap = New Bitmap(s)
@@ -1099,7 +1099,7 @@ Public Class Services
 
                         ' Written last, after content, audio and images. Its existence is what the
                         ' check above uses to skip this locality later in the run.
-                        mFile2 = New System.IO.FileStream(Path & "\LC" & CStr(LC8XId) & ".8X", System.IO.FileMode.Create, System.IO.FileAccess.Write, System.IO.FileShare.None)
+                        mFile2 = New System.IO.FileStream(Path & "/LC" & CStr(LC8XId) & ".8X", System.IO.FileMode.Create, System.IO.FileAccess.Write, System.IO.FileShare.None)
                         formatter2.Serialize(mFile2, mLocalizedCourse)
                         mFile2.Close()
                     End If
@@ -1156,9 +1156,9 @@ Public Class Services
     ''' </summary>
     Protected Function CheckFiles(ByVal Path As String) As Boolean
         Dim Result As Boolean = False
-        Dim EnglishMP3Folder As String = Path & "\EnglishContent\MP3\"
-        Dim SpanishMP3Folder As String = Path & "\SpanishContent\MP3\"
-        Dim ImageFolder As String = Path & "\Images\"
+        Dim EnglishMP3Folder As String = Path & "/EnglishContent/MP3/"
+        Dim SpanishMP3Folder As String = Path & "/SpanishContent/MP3/"
+        Dim ImageFolder As String = Path & "/Images/"
         If CheckDirectories(Path) Then
             Try
                 Dim EnglishMP3s() As String = Nothing
@@ -1202,11 +1202,11 @@ Public Class Services
     ''' </summary>
     Protected Function CheckDirectories(ByVal Path As String) As Boolean
         Try
-            If Not System.IO.Directory.Exists(Path & "\EnglishContent") Then System.IO.Directory.CreateDirectory(Path & "\EnglishContent")
-            If Not System.IO.Directory.Exists(Path & "\EnglishContent\MP3") Then System.IO.Directory.CreateDirectory(Path & "\EnglishContent\MP3")
-            If Not System.IO.Directory.Exists(Path & "\SpanishContent") Then System.IO.Directory.CreateDirectory(Path & "\SpanishContent")
-            If Not System.IO.Directory.Exists(Path & "\SpanishContent\MP3") Then System.IO.Directory.CreateDirectory(Path & "\SpanishContent\MP3")
-            If Not System.IO.Directory.Exists(Path & "\Images") Then System.IO.Directory.CreateDirectory(Path & "\Images")
+            If Not System.IO.Directory.Exists(Path & "/EnglishContent") Then System.IO.Directory.CreateDirectory(Path & "/EnglishContent")
+            If Not System.IO.Directory.Exists(Path & "/EnglishContent/MP3") Then System.IO.Directory.CreateDirectory(Path & "/EnglishContent/MP3")
+            If Not System.IO.Directory.Exists(Path & "/SpanishContent") Then System.IO.Directory.CreateDirectory(Path & "/SpanishContent")
+            If Not System.IO.Directory.Exists(Path & "/SpanishContent/MP3") Then System.IO.Directory.CreateDirectory(Path & "/SpanishContent/MP3")
+            If Not System.IO.Directory.Exists(Path & "/Images") Then System.IO.Directory.CreateDirectory(Path & "/Images")
             Return True
         Catch
             Return False
