@@ -55,8 +55,8 @@ Public Class Services
         Dim TempQuestionGroup As Serializer.QuestionGroup8x
         Dim TempTopic As Serializer.Topic8x
         ' Open question group state for the node pass. These three are declared once for the whole
-        ' run and are not reset for each localized course. A group is closed only when a later
-        ' node sits at exactly the group's depth.
+        ' run and reset for each localized course with the node pass's other counters. A group is
+        ' closed only when a later node sits at exactly the group's depth.
         Dim HasGroup As Boolean = False
         Dim CurrentGroupDepth As Integer = 0
         Dim CurrentGroupParent As Integer = 0
@@ -627,7 +627,7 @@ Public Class Services
                             ' hierarchy.
                             Using cmdComm3 = New SqlCommand("SELECT Id, EnglishName, SpanishName, NodeTypeName, DataTableName, Ordinal, Depth FROM P_Node WHERE (ParentLocalizedCourseId = " & LCId & ") ORDER BY Ordinal", CN3)
                                 Using rsNode As SqlDataReader = cmdComm3.ExecuteReader
-                                    ' The counters listed here, and the two index arrays, restart
+                                    ' The counters listed here, the open group and the two index arrays restart
                                     ' for each localized course.
                                     mLocalizedCourse = New Serializer.LocalizedCourse8x
                                     LCTopicsCounter = 0
@@ -640,6 +640,9 @@ Public Class Services
                                     LCBulletListsCounter = 0
                                     LCQuestionGroupsCounter = 0
                                     LCFlashMoviesCounter = 0
+                                    HasGroup = False
+                                    CurrentGroupDepth = 0
+                                    CurrentGroupParent = 0
                                     ' Each index array restarts as a single slot 0 holding 0.
                                     intTopicIndex = Nothing
                                     ReDim intTopicIndex(0)
