@@ -54,15 +54,21 @@ Public Class CompilerFixture
     End Sub
 
     ''' <summary>
-    ''' Runs Module1.Main against the stand-in with the given Path, Products and Database, and
-    ''' returns its exit code and what it printed.
+    ''' Runs Module1.Main against the stand-in with the given Path, Products and Database.
     ''' </summary>
     Public Function Main(ByVal Arguments() As String, ByRef Text As String) As Integer
+        Return Capture({Arguments(0), Arguments(1), Server, Arguments(2)}, Text)
+    End Function
+
+    ''' <summary>
+    ''' Runs Module1.Main with the given arguments and returns its exit code and what it printed.
+    ''' </summary>
+    Public Shared Function Capture(ByVal Arguments() As String, ByRef Text As String) As Integer
         Dim Writer As New StringWriter
         Dim Before As TextWriter = System.Console.Out
         System.Console.SetOut(Writer)
         Try
-            Return Module1.Main({Arguments(0), Arguments(1), Server, Arguments(2)})
+            Return Module1.Main(Arguments)
         Finally
             System.Console.SetOut(Before)
             Text = Writer.ToString()

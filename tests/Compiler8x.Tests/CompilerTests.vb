@@ -8,18 +8,11 @@ Public Class UsageTests
     <Fact>
     Public Sub FewerThanFourOrAnEmptyArgumentPrintsTheSyntaxAndReturnsZero()
         For Each Arguments As String() In {New String() {}, New String() {"out", "'030'", "", "exammaker"}}
-            Dim Writer As New StringWriter
-            Dim Before As TextWriter = Console.Out
-            Console.SetOut(Writer)
-            Dim ExitCode As Integer
-            Try
-                ExitCode = Module1.Main(Arguments)
-            Finally
-                Console.SetOut(Before)
-            End Try
+            Dim Printed As String = Nothing
+            Dim ExitCode As Integer = CompilerFixture.Capture(Arguments, Printed)
             Assert.Equal(0, ExitCode)
-            Assert.Contains("Syntax: Compiler8x", Writer.ToString())
-            Assert.DoesNotContain("Compiling data files", Writer.ToString())
+            Assert.Contains("Syntax: Compiler8x", Printed)
+            Assert.DoesNotContain("Compiling data files", Printed)
         Next
     End Sub
 
