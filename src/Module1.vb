@@ -9,7 +9,7 @@ Module Module1
             ' IndexOutOfRangeException, and the Catch below prints the same usage text.
             If CmdArgs(0).Length = 0 Or CmdArgs(1).Length = 0 Or CmdArgs(2).Length = 0 Or CmdArgs(3).Length = 0 Then
                 Console.WriteLine()
-                Console.WriteLine("Syntax: Compiler8x ""Path"" ""Products"" ""Database""")
+                Console.WriteLine("Syntax: Compiler8x ""Path"" ""Products"" ""Server"" ""Database""")
                 Console.WriteLine("Example: Compiler8x ""C:\Data Files"" ""'030', '050', '0m0', '0n0', '090', '080', '0a0'"" ""dbserver.example"" ""exammaker""")
                 Console.WriteLine()
                 ' Main was never assigned, so showing usage returns 0.
@@ -17,7 +17,7 @@ Module Module1
             End If
         Catch ex As Exception
             Console.WriteLine()
-            Console.WriteLine("Syntax: Compiler8x ""Path"" ""Products"" ""Database""")
+            Console.WriteLine("Syntax: Compiler8x ""Path"" ""Products"" ""Server"" ""Database""")
             Console.WriteLine("Example: Compiler8x ""C:\Data Files"" ""'030', '050', '0m0', '0n0', '090', '080', '0a0'"" ""dbserver.example"" ""exammaker""")
             Console.WriteLine()
             Exit Function

@@ -299,9 +299,10 @@ Public Class Services
                                                 ReDim Preserve mCatalog.Products(ProductCounter).Courses(CourseCounter)
                                             Else
                                                 ' A course with no P_LocalizedCourse row at all is
-                                                ' dropped by stepping the counter back, and the next
-                                                ' course reuses the slot.
+                                                ' dropped the same way: the counter steps back and
+                                                ' the ReDim trims the slot.
                                                 CourseCounter = CourseCounter - 1
+                                                ReDim Preserve mCatalog.Products(ProductCounter).Courses(CourseCounter)
                                             End If
                                         End Using
                                     End Using

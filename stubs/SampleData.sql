@@ -3,12 +3,13 @@
 --   sqlite3 data/exammaker.db < src/Schema.sql && sqlite3 data/exammaker.db < stubs/SampleData.sql
 -- Product 030 lists course 1, then a NULL, then course 2, which is therefore not read. Course 1 is
 -- offered to the simulator in Alabama (locality 10, rows 1 and 2; row 2 is the newest) and Texas
--- (locality 20, row 3); Utah (row 4) is not offered. Product 070 is not asked for in the examples.
+-- (locality 20, row 3); Utah (row 4) is not offered. Product 070, not asked for in the examples,
+-- lists course 1, then course 77, which has no P_LocalizedCourse row and is dropped.
 -- Alabama's tree ends inside a question group at depth 3; Texas's starts with a question at depth
 -- 2 under its depth-1 topic.
 
 INSERT INTO P_Product (Code, Name, CourseId01, CourseId02, CourseId03) VALUES ('030', 'Real Estate', 1, NULL, 2);
-INSERT INTO P_Product (Code, Name, CourseId01) VALUES ('070', 'Insurance', 1);
+INSERT INTO P_Product (Code, Name, CourseId01, CourseId02) VALUES ('070', 'Insurance', 1, 77);
 
 -- Columns in the order of src/Schema.sql: Id, CourseId, LocalityId, names, TargetSimulator,
 -- NativeSpanishSimulationAvailable, then the SYE, SBT, OCD, ABQ and CTQ settings.

@@ -11,7 +11,7 @@ Public Class UsageTests
             Dim Printed As String = Nothing
             Dim ExitCode As Integer = CompilerFixture.Capture(Arguments, Printed)
             Assert.Equal(0, ExitCode)
-            Assert.Contains("Syntax: Compiler8x", Printed)
+            Assert.Contains("Syntax: Compiler8x ""Path"" ""Products"" ""Server"" ""Database""", Printed)
             Assert.DoesNotContain("Compiling data files", Printed)
         Next
     End Sub
@@ -126,6 +126,20 @@ Public Class CompileTests
                 Assert.Equal(If(Graphic = "301", 1, 2), Image.Width)
             End Using
         Next
+    End Sub
+
+    <Fact>
+    Public Sub LastCourseWithNoLocalizedCourseRowIsDropped()
+        Dim Printed As String = Nothing
+        Dim Output As String = Path.Combine(Run.Root, "dropped")
+        Assert.Equal(0, Run.Main({Output, "'070'", "exammaker"}, Printed))
+        Assert.Contains("Success!", Printed)
+        Using Stream As New FileStream(Path.Combine(Output, "CATALOG.8X"), FileMode.Open)
+            Dim Catalog As Catalog8x = New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Deserialize(Stream)
+            Assert.Equal("070", Catalog.Products(1).ProductIdCode)
+            Assert.Equal(1, UBound(Catalog.Products(1).Courses))
+            Assert.Equal(2, UBound(Catalog.Products(1).Courses(1).LocalizedCourses))
+        End Using
     End Sub
 
     <Fact>
