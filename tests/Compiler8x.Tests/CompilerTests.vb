@@ -134,12 +134,11 @@ Public Class CompileTests
         Dim Output As String = Path.Combine(Run.Root, "dropped")
         Assert.Equal(0, Run.Main({Output, "'070'", "exammaker"}, Printed))
         Assert.Contains("Success!", Printed)
-        Using Stream As New FileStream(Path.Combine(Output, "CATALOG.8X"), FileMode.Open)
-            Dim Catalog As Catalog8x = New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Deserialize(Stream)
-            Assert.Equal("070", Catalog.Products(1).ProductIdCode)
-            Assert.Equal(1, UBound(Catalog.Products(1).Courses))
-            Assert.Equal(2, UBound(Catalog.Products(1).Courses(1).LocalizedCourses))
-        End Using
+        ' Path.Combine keeps a rooted second path, so Read opens this run's catalog.
+        Dim Catalog As Catalog8x = Run.Read(Path.Combine(Output, "CATALOG.8X"))
+        Assert.Equal("070", Catalog.Products(1).ProductIdCode)
+        Assert.Equal(1, UBound(Catalog.Products(1).Courses))
+        Assert.Equal(2, UBound(Catalog.Products(1).Courses(1).LocalizedCourses))
     End Sub
 
     <Fact>
