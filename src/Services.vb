@@ -56,7 +56,7 @@ Public Class Services
         Dim TempTopic As Serializer.Topic8x
         ' Open question group state for the node pass. These three are declared once for the whole
         ' run and reset for each localized course with the node pass's other counters. A group is
-        ' closed only when a later node sits at exactly the group's depth.
+        ' closed when a later node sits at the group's depth or above it.
         Dim HasGroup As Boolean = False
         Dim CurrentGroupDepth As Integer = 0
         Dim CurrentGroupParent As Integer = 0
@@ -654,12 +654,12 @@ Public Class Services
                                         ' output.
                                         Select Case CStr(rsNode("NodeTypeName"))
                                             Case "Topic"
-                                                ' A node at exactly the open group's depth ends the
-                                                ' group. Deeper nodes stay inside it. Every
+                                                ' A node at the open group's depth or above it ends
+                                                ' the group. Deeper nodes stay inside it. Every
                                                 ' non-group case below applies the same rule before
                                                 ' placing its node.
                                                 If HasGroup = True Then
-                                                    If CInt(rsNode("Depth")) = CurrentGroupDepth Then
+                                                    If CInt(rsNode("Depth")) <= CurrentGroupDepth Then
                                                         HasGroup = False
                                                         CurrentGroupDepth = 0
                                                         CurrentGroupParent = 0
@@ -708,7 +708,8 @@ Public Class Services
                                                 mLocalizedCourse.QuestionGroups(LCQuestionGroupsCounter).SpanishQuestionGroupName = rsNode("SpanishName")
                                                 mLocalizedCourse.QuestionGroups(LCQuestionGroupsCounter).Depth = CInt(rsNode("Depth"))
                                                 ' Opens a group. Items that follow at a deeper depth
-                                                ' go into it until a node at this depth appears.
+                                                ' go into it until a node at this depth or above it
+                                                ' appears.
                                                 ' CurrentGroupParent keeps the topic above the group
                                                 ' for those items.
                                                 HasGroup = True
@@ -717,7 +718,7 @@ Public Class Services
                                             ' Both node types go into the same Questions array.
                                             Case "Electronic Question", "Final Exam Question"
                                                 If HasGroup = True Then
-                                                    If CInt(rsNode("Depth")) = CurrentGroupDepth Then
+                                                    If CInt(rsNode("Depth")) <= CurrentGroupDepth Then
                                                         HasGroup = False
                                                         CurrentGroupDepth = 0
                                                         CurrentGroupParent = 0
@@ -774,7 +775,7 @@ Public Class Services
                                             ' BonusQuestions.
                                             Case "Bonus Question"
                                                 If HasGroup = True Then
-                                                    If CInt(rsNode("Depth")) = CurrentGroupDepth Then
+                                                    If CInt(rsNode("Depth")) <= CurrentGroupDepth Then
                                                         HasGroup = False
                                                         CurrentGroupDepth = 0
                                                         CurrentGroupParent = 0
@@ -820,7 +821,7 @@ Public Class Services
                                             ' CertificateQuestions.
                                             Case "Certificate Question"
                                                 If HasGroup = True Then
-                                                    If CInt(rsNode("Depth")) = CurrentGroupDepth Then
+                                                    If CInt(rsNode("Depth")) <= CurrentGroupDepth Then
                                                         HasGroup = False
                                                         CurrentGroupDepth = 0
                                                         CurrentGroupParent = 0
@@ -867,7 +868,7 @@ Public Class Services
                                             ' from P_fxBulletList.
                                             Case "Block", "TorleTo Bullet List 10"
                                                 If HasGroup = True Then
-                                                    If CInt(rsNode("Depth")) = CurrentGroupDepth Then
+                                                    If CInt(rsNode("Depth")) <= CurrentGroupDepth Then
                                                         HasGroup = False
                                                         CurrentGroupDepth = 0
                                                         CurrentGroupParent = 0
@@ -892,7 +893,7 @@ Public Class Services
                                                 mLocalizedCourse.Blocks(LCBlocksCounter).SpanishContent = TempBlock.SpanishContent
                                             Case "TorleTo Bullet List"
                                                 If HasGroup = True Then
-                                                    If CInt(rsNode("Depth")) = CurrentGroupDepth Then
+                                                    If CInt(rsNode("Depth")) <= CurrentGroupDepth Then
                                                         HasGroup = False
                                                         CurrentGroupDepth = 0
                                                         CurrentGroupParent = 0
@@ -989,7 +990,7 @@ Public Class Services
                                                 End If
                                             Case "Example"
                                                 If HasGroup = True Then
-                                                    If CInt(rsNode("Depth")) = CurrentGroupDepth Then
+                                                    If CInt(rsNode("Depth")) <= CurrentGroupDepth Then
                                                         HasGroup = False
                                                         CurrentGroupDepth = 0
                                                         CurrentGroupParent = 0
@@ -1009,7 +1010,7 @@ Public Class Services
                                                 mLocalizedCourse.Examples(LCExamplesCounter).SpanishContent = TempBlock.SpanishContent
                                             Case "Flash Movie"
                                                 If HasGroup = True Then
-                                                    If CInt(rsNode("Depth")) = CurrentGroupDepth Then
+                                                    If CInt(rsNode("Depth")) <= CurrentGroupDepth Then
                                                         HasGroup = False
                                                         CurrentGroupDepth = 0
                                                         CurrentGroupParent = 0

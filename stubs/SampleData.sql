@@ -6,7 +6,8 @@
 -- (locality 20, row 3); Utah (row 4) is not offered. Product 070, not asked for in the examples,
 -- lists course 1, then course 77, which has no P_LocalizedCourse row and is dropped.
 -- Alabama's tree ends inside a question group at depth 3; Texas's starts with a question at depth
--- 2 under its depth-1 topic.
+-- 2 under its depth-1 topic, and ends with a group at depth 3 followed by a topic at depth 1 and
+-- a question at depth 2.
 
 INSERT INTO P_Product (Code, Name, CourseId01, CourseId02, CourseId03) VALUES ('030', 'Real Estate', 1, NULL, 2);
 INSERT INTO P_Product (Code, Name, CourseId01, CourseId02) VALUES ('070', 'Insurance', 1, 77);
@@ -73,6 +74,14 @@ INSERT INTO P_Node VALUES (211, 3, 'Node 211', 'Node 211 (es)', 'Bonus Question'
 INSERT INTO P_Question VALUES (211, 3, 3, 'Question 211?', 'English answer 1', 'English answer 2', 'English answer 3', 'English answer 4', '', '', '', 'Because.', 'Question 211? (es)', 'Spanish answer 1', 'Spanish answer 2', 'Spanish answer 3', 'Spanish answer 4', '', '', '', 'Porque.', 2, 1, 0);
 INSERT INTO P_Node VALUES (212, 3, 'Node 212', 'Node 212 (es)', 'Certificate Question', 'P_Question', 120, 3);
 INSERT INTO P_Question VALUES (212, 3, 4, 'Question 212?', 'English answer 1', 'English answer 2', 'English answer 3', 'English answer 4', '', '', '', 'Because.', 'Question 212? (es)', 'Spanish answer 1', 'Spanish answer 2', 'Spanish answer 3', 'Spanish answer 4', '', '', '', 'Porque.', 2, 1, 0);
+INSERT INTO P_Node VALUES (213, 3, 'Group 213', 'Group 213 (es)', 'Question Group', 'P_QuestionGroup', 130, 3);
+INSERT INTO P_QuestionGroup VALUES (213, 3);
+INSERT INTO P_Node VALUES (214, 3, 'Node 214', 'Node 214 (es)', 'Electronic Question', 'P_Question', 140, 4);
+INSERT INTO P_Question VALUES (214, 3, 1, 'Question 214?', 'English answer 1', 'English answer 2', 'English answer 3', 'English answer 4', '', '', '', 'Because.', 'Question 214? (es)', 'Spanish answer 1', 'Spanish answer 2', 'Spanish answer 3', 'Spanish answer 4', '', '', '', 'Porque.', 2, 1, 0);
+INSERT INTO P_Node VALUES (215, 3, 'Topic 215', 'Topic 215 (es)', 'Topic', 'P_Topic', 150, 1);
+INSERT INTO P_Topic VALUES (215, 3, 30.5, 3.25);
+INSERT INTO P_Node VALUES (216, 3, 'Node 216', 'Node 216 (es)', 'Electronic Question', 'P_Question', 160, 2);
+INSERT INTO P_Question VALUES (216, 3, 1, 'Question 216?', 'English answer 1', 'English answer 2', 'English answer 3', 'English answer 4', '', '', '', 'Because.', 'Question 216? (es)', 'Spanish answer 1', 'Spanish answer 2', 'Spanish answer 3', 'Spanish answer 4', '', '', '', 'Porque.', 2, 1, 0);
 
 -- Course 2 (row 5), listed after product 030's NULL course column.
 INSERT INTO P_Node VALUES (501, 5, 'Topic 501', 'Topic 501 (es)', 'Topic', 'P_Topic', 10, 1);

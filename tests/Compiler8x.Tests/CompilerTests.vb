@@ -101,7 +101,7 @@ Public Class CompileTests
     End Sub
 
     <Fact>
-    Public Sub QuestionGroupOfOneCourseDoesNotLeakIntoTheNext()
+    Public Sub QuestionGroupEndsAtItsDepthOrAboveAndWithItsCourse()
         ' LC10 ends inside a group at depth 3; LC20 opens with a question at depth 2.
         Dim Course As LocalizedCourse8x = Run.Read("LC20.8X")
         Assert.Equal(202, Course.Questions(1).NodeId)
@@ -109,6 +109,8 @@ Public Class CompileTests
         ' A block at the group's depth closes the group.
         Assert.Equal({205, 2, 1}, {Course.Questions(2).NodeId, Course.Questions(2).TopicId, Course.Questions(2).QuestionGroupId})
         Assert.Equal({206, 0}, {Course.Blocks(1).NodeId, Course.Blocks(1).QuestionGroupId})
+        ' A topic above the group's depth closes it too: the question under that topic is not in it.
+        Assert.Equal({216, 3, 0}, {Course.Questions(5).NodeId, Course.Questions(5).TopicId, Course.Questions(5).QuestionGroupId})
     End Sub
 
     <Fact>
