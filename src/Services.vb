@@ -6,9 +6,10 @@ Imports System.Data.SqlClient
 Imports Serializer
 ''' <summary>
 ''' Builds the output folder for the offline simulator from the content database. It writes one
-''' CATALOG.8X describing products, courses and localized courses, and one LC&lt;LocalityId&gt;.8X
-''' per localized course. MP3 audio goes into language subfolders and PNG images into Images. Every
-''' array this class fills is used from index 1, and slot 0 is never assigned.
+''' CATALOG.8X describing products, courses and localized courses, and one LC&lt;Id&gt;.8X per
+''' localized course, named by its P_LocalizedCourse row Id. MP3 audio goes into language
+''' subfolders and PNG images into Images. Every array this class fills is used from index 1, and
+''' slot 0 is never assigned.
 ''' </summary>
 Public Class Services
 
@@ -40,9 +41,8 @@ Public Class Services
         Dim LCQuestionGroupsCounter As Integer
         Dim TempBlock As Serializer.Block8x
         Dim mFile As System.IO.FileStream
-        ' Maps the locality Id, as text, to the P_LocalizedCourse row Id (PID), also as text. The
-        ' course pass uses it to turn a catalog entry back into the row its content is filed
-        ' under.
+        ' Maps the P_LocalizedCourse row Id (PID) in the catalog, as text, to the row whose content
+        ' the course pass exports, the same PID, also as text.
         Dim htLocalizedCourses As New SortedList
         Dim formatter As New BinaryFormatter
         Dim formatter2 As New BinaryFormatter
@@ -153,9 +153,8 @@ Public Class Services
                                                     ' simulator, that is, rows with TargetSimulator = 1.
                                                     ' PID is the highest row Id within that locality,
                                                     ' and it is the row whose settings and content are
-                                                    ' exported. LocalizedCourseId is the locality Id
-                                                    ' itself, because each group holds a single
-                                                    ' LocalityId. Rows come back in LocalityName order,
+                                                    ' exported, and it identifies the localized course.
+                                                    ' Rows come back in LocalityName order,
                                                     ' which fixes the order of localized courses in the
                                                     ' catalog.
                                                     Using cmdComm3 As New SqlCommand("SELECT MAX(Id) AS PID, MAX(LocalityId) as LocalizedCourseId FROM P_LocalizedCourse WHERE CourseId = " & CInt(rsProducts("CourseId" + Format(intCount, "00"))) & " AND (TargetSimulator = 1) GROUP BY LocalityId ORDER BY MAX(LocalityName) ", CN3)
@@ -163,19 +162,18 @@ Public Class Services
                                                             Do While rsLocalizedCourse.Read
                                                                 LocalizedCourseCounter = LocalizedCourseCounter + 1
                                                                 ' SortedList.Add throws on a duplicate key, so this
-                                                                ' check guards the add. When several courses share a
-                                                                ' locality, the first PID seen is the one kept.
-                                                                ' LC<LocalityId>.8X will then hold that row's
-                                                                ' content for every course that lists the locality.
-                                                                If Not htLocalizedCourses.Contains(CStr(rsLocalizedCourse("LocalizedCourseId"))) Then
-                                                                    htLocalizedCourses.Add(CStr(rsLocalizedCourse("LocalizedCourseId")), CStr(rsLocalizedCourse("PID")))
+                                                                ' check guards the add. The key is the PID, so two
+                                                                ' courses offered in one locality keep their own rows.
+                                                                ' A course listed by several products is added once.
+                                                                If Not htLocalizedCourses.Contains(CStr(rsLocalizedCourse("PID"))) Then
+                                                                    htLocalizedCourses.Add(CStr(rsLocalizedCourse("PID")), CStr(rsLocalizedCourse("PID")))
                                                                 End If
                                                                 ReDim Preserve mCatalog.Products(ProductCounter).Courses(CourseCounter).LocalizedCourses(LocalizedCourseCounter)
                                                                 mCatalog.Products(ProductCounter).Courses(CourseCounter).LocalizedCourses(LocalizedCourseCounter) = New Serializer.LocalizedCourseInfo8x
-                                                                ' The catalog stores the locality Id, not the row
-                                                                ' Id. The course file name and the
+                                                                ' The catalog stores the row Id (PID), not the
+                                                                ' locality Id. The course file name and the
                                                                 ' htLocalizedCourses lookup both use this value.
-                                                                mCatalog.Products(ProductCounter).Courses(CourseCounter).LocalizedCourses(LocalizedCourseCounter).LocalizedCourseId = rsLocalizedCourse("LocalizedCourseId")
+                                                                mCatalog.Products(ProductCounter).Courses(CourseCounter).LocalizedCourses(LocalizedCourseCounter).LocalizedCourseId = rsLocalizedCourse("PID")
                                                                 Using CN4 As New SqlClient.SqlConnection("Trusted_Connection=yes;Database=" & Database & ";Server=" & Server)
                                                                     CN4.Open()
                                                                     ' PID was read from this same table moments earlier,
@@ -334,14 +332,14 @@ Public Class Services
             For CourseCounter = 1 To UBound(mCatalog.Products(ProductCounter).Courses)
                 For LocalizedCourseCounter = 1 To UBound(mCatalog.Products(ProductCounter).Courses(CourseCounter).LocalizedCourses)
                     LC8XId = mCatalog.Products(ProductCounter).Courses(CourseCounter).LocalizedCourses(LocalizedCourseCounter).LocalizedCourseId
-                    ' LC8XId is the locality Id and names the file. LCId is the P_LocalizedCourse
+                    ' LC8XId is the catalog's row Id and names the file. LCId is the P_LocalizedCourse
                     ' row Id that every content query below filters on.
                     LCId = htLocalizedCourses.Item(CStr(LC8XId))
                     strCourseName = mCatalog.Products(ProductCounter).Courses(CourseCounter).LocalizedCourses(LocalizedCourseCounter).EnglishLocalityName & " Course"
                     Console.WriteLine("Building LC" & CStr(LC8XId) & "...")
-                    ' Several courses can list the same locality. This file is written only at the
-                    ' end of the block, so if it already exists the locality was built earlier in
-                    ' this run. Each locality is therefore built once.
+                    ' Several products can list the same course. This file is written only at the
+                    ' end of the block, so if it already exists the localized course was built
+                    ' earlier in this run. Each localized course is therefore built once.
                     If Not System.IO.File.Exists(Path & "/LC" & CStr(LC8XId) & ".8X") Then
                         ' Holds every content row of this localized course in one store, keyed "k"
                         ' & Id. Questions, blocks, movies, topics, groups and bullet lists all
@@ -1103,7 +1101,7 @@ Public Class Services
                         End Using
 
                         ' Written last, after content, audio and images. Its existence is what the
-                        ' check above uses to skip this locality later in the run.
+                        ' check above uses to skip this localized course later in the run.
                         mFile2 = New System.IO.FileStream(Path & "/LC" & CStr(LC8XId) & ".8X", System.IO.FileMode.Create, System.IO.FileAccess.Write, System.IO.FileShare.None)
                         formatter2.Serialize(mFile2, mLocalizedCourse)
                         mFile2.Close()

@@ -4,13 +4,15 @@
 -- Product 030 lists course 1, then a NULL, then course 2, which is therefore not read. Course 1 is
 -- offered to the simulator in Alabama (locality 10, rows 1 and 2; row 2 is the newest) and Texas
 -- (locality 20, row 3); Utah (row 4) is not offered. Product 070, not asked for in the examples,
--- lists course 1, then course 77, which has no P_LocalizedCourse row and is dropped.
+-- lists course 1, then course 77, which has no P_LocalizedCourse row and is dropped. Product 080
+-- lists course 1 and course 3, both offered in Alabama (course 3 in row 6).
 -- Alabama's tree ends inside a question group at depth 3; Texas's starts with a question at depth
 -- 2 under its depth-1 topic, and ends with a group at depth 3 followed by a topic at depth 1 and
 -- a question at depth 2.
 
 INSERT INTO P_Product (Code, Name, CourseId01, CourseId02, CourseId03) VALUES ('030', 'Real Estate', 1, NULL, 2);
 INSERT INTO P_Product (Code, Name, CourseId01, CourseId02) VALUES ('070', 'Insurance', 1, 77);
+INSERT INTO P_Product (Code, Name, CourseId01, CourseId02) VALUES ('080', 'Real Estate Plus', 1, 3);
 
 -- Columns in the order of src/Schema.sql: Id, CourseId, LocalityId, names, TargetSimulator,
 -- NativeSpanishSimulationAvailable, then the SYE, SBT, OCD, ABQ and CTQ settings.
@@ -19,6 +21,7 @@ INSERT INTO P_LocalizedCourse VALUES (2, 1, 10, 'Alabama', 'Alabama', 'Real Esta
 INSERT INTO P_LocalizedCourse VALUES (3, 1, 20, 'Texas', 'Tejas', 'Real Estate Principles', 'Principios de Bienes Raíces', 1, 1, 1, 1, 80, 120, 75, NULL, 0, 1, 2.5, 1, 1, 1, 25, 1, 1, 0, NULL, 1, NULL, 85, NULL, 1, 1, 1, 0, 1, 2, 1, 3, 1, NULL, 0, 2, 40, 60, 1, NULL, 1, 1, 0, 0, NULL, 0, 3, 30, 45, 0, NULL, 0, 0, 0);
 INSERT INTO P_LocalizedCourse VALUES (4, 1, 30, 'Utah', 'Utah', 'Real Estate Principles', 'Principios de Bienes Raíces', 0, 1, 1, 1, 60, 120, 75, 70, 0, 1, 2.5, 1, 1, 1, 25, 1, 1, 0, 70, 1, 70, 85, 70, 1, 1, 1, 0, 1, 2, 1, 3, 1, 70, 0, 2, 40, 60, 1, 70, 1, 1, 0, 0, 70, 0, 3, 30, 45, 0, 70, 0, 0, 0);
 INSERT INTO P_LocalizedCourse VALUES (5, 2, 40, 'Ohio', 'Ohio', 'Real Estate Principles', 'Principios de Bienes Raíces', 1, 1, 1, 1, 60, 120, 75, 70, 0, 1, 2.5, 1, 1, 1, 25, 1, 1, 0, 70, 1, 70, 85, 70, 1, 1, 1, 0, 1, 2, 1, 3, 1, 70, 0, 2, 40, 60, 1, 70, 1, 1, 0, 0, 70, 0, 3, 30, 45, 0, 70, 0, 0, 0);
+INSERT INTO P_LocalizedCourse VALUES (6, 3, 10, 'Alabama', 'Alabama', 'Real Estate Practice', 'Práctica de Bienes Raíces', 1, 1, 1, 1, 60, 120, 75, 70, 0, 1, 2.5, 1, 1, 1, 25, 1, 1, 0, 70, 1, 70, 85, 70, 1, 1, 1, 0, 1, 2, 1, 3, 1, 70, 0, 2, 40, 60, 1, 70, 1, 1, 0, 0, 70, 0, 3, 30, 45, 0, 70, 0, 0, 0);
 
 -- Alabama (row 2).
 INSERT INTO P_Node VALUES (101, 2, 'Topic 101', 'Topic 101 (es)', 'Topic', 'P_Topic', 10, 1);
@@ -86,3 +89,7 @@ INSERT INTO P_Question VALUES (216, 3, 1, 'Question 216?', 'English answer 1', '
 -- Course 2 (row 5), listed after product 030's NULL course column.
 INSERT INTO P_Node VALUES (501, 5, 'Topic 501', 'Topic 501 (es)', 'Topic', 'P_Topic', 10, 1);
 INSERT INTO P_Topic VALUES (501, 5, 10.5, 1.25);
+
+-- Course 3 in Alabama (row 6), listed by product 080 after course 1.
+INSERT INTO P_Node VALUES (601, 6, 'Topic 601', 'Topic 601 (es)', 'Topic', 'P_Topic', 10, 1);
+INSERT INTO P_Topic VALUES (601, 6, 10.5, 1.25);

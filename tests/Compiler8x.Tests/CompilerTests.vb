@@ -44,7 +44,7 @@ Public Class CompileTests
         Assert.Equal({"EnglishContent", "Images", "SpanishContent"}, Directory.GetDirectories(Run.Output).Select(Function(Folder) Path.GetFileName(Folder)).OrderBy(Function(Name) Name, StringComparer.Ordinal))
         Assert.True(Directory.Exists(Path.Combine(Run.Output, "EnglishContent", "MP3")))
         Assert.True(Directory.Exists(Path.Combine(Run.Output, "SpanishContent", "MP3")))
-        Assert.Equal({"CATALOG.8X", "LC10.8X", "LC20.8X"}, Directory.GetFiles(Run.Output).Select(Function(Name) Path.GetFileName(Name)).OrderBy(Function(Name) Name, StringComparer.Ordinal))
+        Assert.Equal({"CATALOG.8X", "LC2.8X", "LC3.8X"}, Directory.GetFiles(Run.Output).Select(Function(Name) Path.GetFileName(Name)).OrderBy(Function(Name) Name, StringComparer.Ordinal))
     End Sub
 
     <Fact>
@@ -60,7 +60,7 @@ Public Class CompileTests
         ' Utah is not offered to the simulator; Alabama's newest row (Id 2) gives its settings.
         Dim Localities() As LocalizedCourseInfo8x = Product.Courses(1).LocalizedCourses
         Assert.Equal(2, UBound(Localities))
-        Assert.Equal({10, 20}, {Localities(1).LocalizedCourseId, Localities(2).LocalizedCourseId})
+        Assert.Equal({2, 3}, {Localities(1).LocalizedCourseId, Localities(2).LocalizedCourseId})
         Assert.Equal("Alabama", Localities(1).EnglishLocalityName)
         Assert.Equal("Tejas", Localities(2).SpanishLocalityName)
         Assert.Equal(100, Localities(1).SYEMaximumQuestions)
@@ -74,7 +74,7 @@ Public Class CompileTests
 
     <Fact>
     Public Sub CourseFileHoldsTheNodeTreeWithTopicAndGroupPlacement()
-        Dim Course As LocalizedCourse8x = Run.Read("LC10.8X")
+        Dim Course As LocalizedCourse8x = Run.Read("LC2.8X")
         Assert.Equal({0, 1}, {Course.Topics(1).TopicId, Course.Topics(2).TopicId})
         Assert.Equal(20.5D, Course.Topics(2).MaximumPercentage)
         Assert.Equal(2, Course.QuestionGroups(1).TopicId)
@@ -102,8 +102,8 @@ Public Class CompileTests
 
     <Fact>
     Public Sub QuestionGroupEndsAtItsDepthOrAboveAndWithItsCourse()
-        ' LC10 ends inside a group at depth 3; LC20 opens with a question at depth 2.
-        Dim Course As LocalizedCourse8x = Run.Read("LC20.8X")
+        ' Alabama (LC2) ends inside a group at depth 3; Texas (LC3) opens with a question at depth 2.
+        Dim Course As LocalizedCourse8x = Run.Read("LC3.8X")
         Assert.Equal(202, Course.Questions(1).NodeId)
         Assert.Equal({1, 0}, {Course.Questions(1).TopicId, Course.Questions(1).QuestionGroupId})
         ' A block at the group's depth closes the group.
@@ -141,6 +141,18 @@ Public Class CompileTests
         Assert.Equal("070", Catalog.Products(1).ProductIdCode)
         Assert.Equal(1, UBound(Catalog.Products(1).Courses))
         Assert.Equal(2, UBound(Catalog.Products(1).Courses(1).LocalizedCourses))
+    End Sub
+
+    <Fact>
+    Public Sub TwoCoursesInOneLocalityGetTheirOwnCourseFiles()
+        Dim Printed As String = Nothing
+        Dim Output As String = Path.Combine(Run.Root, "shared")
+        Assert.Equal(0, Run.Main({Output, "'080'", "exammaker"}, Printed))
+        Dim Catalog As Catalog8x = Run.Read(Path.Combine(Output, "CATALOG.8X"))
+        Dim Alabama() As Integer = Catalog.Products(1).Courses.Skip(1).Select(Function(Listed) Listed.LocalizedCourses(1).LocalizedCourseId).ToArray()
+        Assert.Equal({2, 6}, Alabama)
+        Dim Course As LocalizedCourse8x = Run.Read(Path.Combine(Output, "LC6.8X"))
+        Assert.Equal(601, Course.Topics(1).NodeId)
     End Sub
 
     <Fact>
