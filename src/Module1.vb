@@ -12,7 +12,8 @@ Module Module1
                 Console.WriteLine("Syntax: Compiler8x ""Path"" ""Products"" ""Server"" ""Database""")
                 Console.WriteLine("Example: Compiler8x ""C:\Data Files"" ""'030', '050', '0m0', '0n0', '090', '080', '0a0'"" ""dbserver.example"" ""exammaker""")
                 Console.WriteLine()
-                ' Main was never assigned, so showing usage returns 0.
+                ' Showing usage returns 1, so a calling script sees that nothing was compiled.
+                Main = 1
                 Exit Function
             End If
         Catch ex As Exception
@@ -20,6 +21,7 @@ Module Module1
             Console.WriteLine("Syntax: Compiler8x ""Path"" ""Products"" ""Server"" ""Database""")
             Console.WriteLine("Example: Compiler8x ""C:\Data Files"" ""'030', '050', '0m0', '0n0', '090', '080', '0a0'"" ""dbserver.example"" ""exammaker""")
             Console.WriteLine()
+            Main = 1
             Exit Function
         End Try
 

@@ -532,20 +532,18 @@ Public Class Services
                                         TempfxBulletList.ItemIndentEnglish(8) = rsfxBulletLists("Item8EngIndent")
                                         TempfxBulletList.ItemIndentEnglish(9) = rsfxBulletLists("Item9EngIndent")
                                         TempfxBulletList.ItemIndentEnglish(10) = rsfxBulletLists("Item10EngIndent")
-                                        ' Spanish indents pass through CBool, so any nonzero value
-                                        ' becomes True, and CInt(True) is -1. A value of 0 stays
-                                        ' 0, while 1 and 2 both give -1. English indents above are
-                                        ' copied unchanged.
-                                        TempfxBulletList.ItemIndentSpanish(1) = CInt(CBool(rsfxBulletLists("Item1SpanIndent")))
-                                        TempfxBulletList.ItemIndentSpanish(2) = CInt(CBool(rsfxBulletLists("Item2SpanIndent")))
-                                        TempfxBulletList.ItemIndentSpanish(3) = CInt(CBool(rsfxBulletLists("Item3SpanIndent")))
-                                        TempfxBulletList.ItemIndentSpanish(4) = CInt(CBool(rsfxBulletLists("Item4SpanIndent")))
-                                        TempfxBulletList.ItemIndentSpanish(5) = CInt(CBool(rsfxBulletLists("Item5SpanIndent")))
-                                        TempfxBulletList.ItemIndentSpanish(6) = CInt(CBool(rsfxBulletLists("Item6SpanIndent")))
-                                        TempfxBulletList.ItemIndentSpanish(7) = CInt(CBool(rsfxBulletLists("Item7SpanIndent")))
-                                        TempfxBulletList.ItemIndentSpanish(8) = CInt(CBool(rsfxBulletLists("Item8SpanIndent")))
-                                        TempfxBulletList.ItemIndentSpanish(9) = CInt(CBool(rsfxBulletLists("Item9SpanIndent")))
-                                        TempfxBulletList.ItemIndentSpanish(10) = CInt(CBool(rsfxBulletLists("Item10SpanIndent")))
+                                        ' Spanish indents are copied unchanged, like the English
+                                        ' indents above.
+                                        TempfxBulletList.ItemIndentSpanish(1) = rsfxBulletLists("Item1SpanIndent")
+                                        TempfxBulletList.ItemIndentSpanish(2) = rsfxBulletLists("Item2SpanIndent")
+                                        TempfxBulletList.ItemIndentSpanish(3) = rsfxBulletLists("Item3SpanIndent")
+                                        TempfxBulletList.ItemIndentSpanish(4) = rsfxBulletLists("Item4SpanIndent")
+                                        TempfxBulletList.ItemIndentSpanish(5) = rsfxBulletLists("Item5SpanIndent")
+                                        TempfxBulletList.ItemIndentSpanish(6) = rsfxBulletLists("Item6SpanIndent")
+                                        TempfxBulletList.ItemIndentSpanish(7) = rsfxBulletLists("Item7SpanIndent")
+                                        TempfxBulletList.ItemIndentSpanish(8) = rsfxBulletLists("Item8SpanIndent")
+                                        TempfxBulletList.ItemIndentSpanish(9) = rsfxBulletLists("Item9SpanIndent")
+                                        TempfxBulletList.ItemIndentSpanish(10) = rsfxBulletLists("Item10SpanIndent")
                                         TempfxBulletList.ItemTimeEnglish(1) = rsfxBulletLists("Item1EngTime")
                                         TempfxBulletList.ItemTimeEnglish(2) = rsfxBulletLists("Item2EngTime")
                                         TempfxBulletList.ItemTimeEnglish(3) = rsfxBulletLists("Item3EngTime")
@@ -1074,11 +1072,12 @@ Public Class Services
                                             raw = New System.IO.FileStream(Path & "/Images/" & strFileName, System.IO.FileMode.Create)
                                             If strExtension <> ".png" Then
                                                 Try
-                                                    Dim bp As Bitmap = New Bitmap(s)
-                                                    Dim imageFormat As System.Drawing.Imaging.ImageFormat
-                                                    imageFormat = System.Drawing.Imaging.ImageFormat.Png
+                                                    Using bp As Bitmap = New Bitmap(s)
+                                                        Dim imageFormat As System.Drawing.Imaging.ImageFormat
+                                                        imageFormat = System.Drawing.Imaging.ImageFormat.Png
 
-                                                    bp.Save(raw, imageFormat)
+                                                        bp.Save(raw, imageFormat)
+                                                    End Using
                                                 Catch ex As Exception
                                                     Console.WriteLine()
                                                     Console.WriteLine("Image " + strFileName + " failed to import to the destination folder.")

@@ -6,11 +6,11 @@ Imports Xunit
 Public Class UsageTests
 
     <Fact>
-    Public Sub FewerThanFourOrAnEmptyArgumentPrintsTheSyntaxAndReturnsZero()
+    Public Sub FewerThanFourOrAnEmptyArgumentPrintsTheSyntaxAndReturnsOne()
         For Each Arguments As String() In {New String() {}, New String() {"out", "'030'", "", "exammaker"}}
             Dim Printed As String = Nothing
             Dim ExitCode As Integer = CompilerFixture.Capture(Arguments, Printed)
-            Assert.Equal(0, ExitCode)
+            Assert.Equal(1, ExitCode)
             Assert.Contains("Syntax: Compiler8x ""Path"" ""Products"" ""Server"" ""Database""", Printed)
             Assert.DoesNotContain("Compiling data files", Printed)
         Next
@@ -94,8 +94,7 @@ Public Class CompileTests
         Dim Bullets As fxBulletList8x = Course.fxBulletLists(1)
         Assert.Equal({104, 2, 3}, {Bullets.NodeId, Bullets.TopicId, Bullets.Version})
         Assert.Equal({"Item 1", "Elemento 2"}, {Bullets.ItemTextEnglish(1), Bullets.ItemTextSpanish(2)})
-        ' Spanish indents pass through CBool: 2 becomes -1; English indents are copied.
-        Assert.Equal({1, -1}, {Bullets.ItemIndentEnglish(2), Bullets.ItemIndentSpanish(2)})
+        Assert.Equal({1, 2}, {Bullets.ItemIndentEnglish(2), Bullets.ItemIndentSpanish(2)})
         Assert.Equal(15000, Bullets.ItemTimeSpanish(10))
         Assert.Equal({301, 302}, Course.Graphics.Skip(1).Select(Function(Graphic) Graphic.GraphicId))
     End Sub
