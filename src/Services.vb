@@ -49,7 +49,6 @@ Public Class Services
         Dim colList As Collection
         Dim TempFlash As Serializer.FlashMovie8x
         Dim TempfxBulletList As Serializer.fxBulletList8x
-        Dim FlashMovieName As String
         Dim mFile2 As System.IO.FileStream
         Dim TempQuestion As Serializer.Question8x
         Dim TempQuestionGroup As Serializer.QuestionGroup8x
@@ -66,7 +65,6 @@ Public Class Services
         ' intQuestionGroupIndex(d) holds the position in QuestionGroups of the last group node
         ' seen at depth d.
         Dim intQuestionGroupIndex() As Integer
-        Dim strCourseName As String = ""
 
         Console.WriteLine("Deleteing Old Files...")
 
@@ -335,7 +333,6 @@ Public Class Services
                     ' LC8XId is the catalog's row Id and names the file. LCId is the P_LocalizedCourse
                     ' row Id that every content query below filters on.
                     LCId = htLocalizedCourses.Item(CStr(LC8XId))
-                    strCourseName = mCatalog.Products(ProductCounter).Courses(CourseCounter).LocalizedCourses(LocalizedCourseCounter).EnglishLocalityName & " Course"
                     Console.WriteLine("Building LC" & CStr(LC8XId) & "...")
                     ' Several products can list the same course. This file is written only at the
                     ' end of the block, so if it already exists the localized course was built
@@ -434,15 +431,6 @@ Public Class Services
                                             TempFlash.IsChapterSummary = False
                                         End Try
 
-                                        Dim StrId As String = ""
-                                        Try
-                                            StrId = CStr(rsFlashMovies("Id"))
-                                        Catch ex As Exception
-                                            Console.WriteLine(ex.Message)
-                                            Console.WriteLine(ex.ToString)
-                                        End Try
-
-                                        FlashMovieName = StrId & "_" & CStr(rsFlashMovies("Version")) & ".txt"
                                         If Not colList.Contains("k" & CStr(rsFlashMovies("Id"))) Then
                                             colList.Add(TempFlash, "k" & CStr(rsFlashMovies("Id")), Nothing, Nothing)
                                         End If
@@ -911,7 +899,6 @@ Public Class Services
                                                     mLocalizedCourse.fxBulletLists(LCBulletListsCounter).TopicId = intTopicIndex(CInt(rsNode("Depth")) - 1)
                                                     mLocalizedCourse.fxBulletLists(LCBulletListsCounter).NodeId = CInt(rsNode("Id"))
 
-                                                    Dim StrId As String = CStr(rsNode("Id"))
                                                     mLocalizedCourse.fxBulletLists(LCBulletListsCounter).Version = TempfxBulletList.Version
                                                     mLocalizedCourse.fxBulletLists(LCBulletListsCounter).StyleEnglish = TempfxBulletList.StyleEnglish
                                                     mLocalizedCourse.fxBulletLists(LCBulletListsCounter).StyleSpanish = TempfxBulletList.StyleSpanish
