@@ -45,11 +45,9 @@ Public Class Services
         ' the course pass exports, the same PID, also as text.
         Dim htLocalizedCourses As New SortedList
         Dim formatter As New BinaryFormatter
-        Dim formatter2 As New BinaryFormatter
         Dim colList As Collection
         Dim TempFlash As Serializer.FlashMovie8x
         Dim TempfxBulletList As Serializer.fxBulletList8x
-        Dim mFile2 As System.IO.FileStream
         Dim TempQuestion As Serializer.Question8x
         Dim TempQuestionGroup As Serializer.QuestionGroup8x
         Dim TempTopic As Serializer.Topic8x
@@ -1088,9 +1086,9 @@ Public Class Services
 
                         ' Written last, after content, audio and images. Its existence is what the
                         ' check above uses to skip this localized course later in the run.
-                        mFile2 = New System.IO.FileStream(Path & "/LC" & CStr(LC8XId) & ".8X", System.IO.FileMode.Create, System.IO.FileAccess.Write, System.IO.FileShare.None)
-                        formatter2.Serialize(mFile2, mLocalizedCourse)
-                        mFile2.Close()
+                        mFile = New System.IO.FileStream(Path & "/LC" & CStr(LC8XId) & ".8X", System.IO.FileMode.Create, System.IO.FileAccess.Write, System.IO.FileShare.None)
+                        formatter.Serialize(mFile, mLocalizedCourse)
+                        mFile.Close()
                     End If
                 Next
             Next
