@@ -553,12 +553,12 @@ Public Class Services
                                         TempfxBulletList.AudioEnglishTitle = rsfxBulletLists("AudioEnglishTitle")
                                         TempfxBulletList.AudioSpanishTitle = rsfxBulletLists("AudioSpanishTitle")
 
-                                        ' Audio goes to <Path>\EnglishContent\MP3 and
-                                        ' <Path>\SpanishContent\MP3 under the name
+                                        ' Audio goes to <Path>/EnglishContent/MP3 and
+                                        ' <Path>/SpanishContent/MP3 under the name
                                         ' <Id>_<Version>.mp3. For example, Id 42 at version 3
                                         ' gives 42_3.mp3 in both folders.
-                                        Dim FolderBase1 As String = Path & "/EnglishContent/MP3/"
-                                        Dim FolderBase2 As String = Path & "/SpanishContent/MP3/"
+                                        Dim EnglishMP3Folder As String = Path & "/EnglishContent/MP3/"
+                                        Dim SpanishMP3Folder As String = Path & "/SpanishContent/MP3/"
                                         Dim strId As String = CStr(rsfxBulletLists("Id"))
                                         Dim FileName As String = strId & "_" & TempfxBulletList.Version & ".mp3"
                                         Dim Asset As System.IO.FileStream
@@ -570,9 +570,9 @@ Public Class Services
                                         ' name is deleted first and rewritten with the current
                                         ' bytes.
                                         If Not rsfxBulletLists.GetValue(rsfxBulletLists.GetOrdinal("AudioEnglish")) Is DBNull.Value Then
-                                            If System.IO.File.Exists(FolderBase1 & FileName) Then System.IO.File.Delete(FolderBase1 & FileName)
-                                            If Not System.IO.File.Exists(FolderBase1 & FileName) Then
-                                                Asset = New System.IO.FileStream(FolderBase1 & FileName, System.IO.FileMode.Create)
+                                            If System.IO.File.Exists(EnglishMP3Folder & FileName) Then System.IO.File.Delete(EnglishMP3Folder & FileName)
+                                            If Not System.IO.File.Exists(EnglishMP3Folder & FileName) Then
+                                                Asset = New System.IO.FileStream(EnglishMP3Folder & FileName, System.IO.FileMode.Create)
                                                 ' The column value is used directly as the byte
                                                 ' array to write.
                                                 AssetContent = rsfxBulletLists.GetValue(rsfxBulletLists.GetOrdinal("AudioEnglish"))
@@ -583,9 +583,9 @@ Public Class Services
                                         End If
 
                                         If Not rsfxBulletLists.GetValue(rsfxBulletLists.GetOrdinal("AudioSpanish")) Is DBNull.Value Then
-                                            If System.IO.File.Exists(FolderBase2 & FileName) Then System.IO.File.Delete(FolderBase2 & FileName)
-                                            If Not System.IO.File.Exists(FolderBase2 & FileName) Then
-                                                Asset = New System.IO.FileStream(FolderBase2 & FileName, System.IO.FileMode.Create)
+                                            If System.IO.File.Exists(SpanishMP3Folder & FileName) Then System.IO.File.Delete(SpanishMP3Folder & FileName)
+                                            If Not System.IO.File.Exists(SpanishMP3Folder & FileName) Then
+                                                Asset = New System.IO.FileStream(SpanishMP3Folder & FileName, System.IO.FileMode.Create)
                                                 AssetContent = rsfxBulletLists.GetValue(rsfxBulletLists.GetOrdinal("AudioSpanish"))
                                                 Asset.Write(AssetContent, 0, AssetContent.Length)
                                                 Asset.Close()
