@@ -1,5 +1,5 @@
 ''' <summary>
-''' The classes that CATALOG.8X and LC&lt;LocalityId&gt;.8X hold, written with BinaryFormatter by
+''' The classes that CATALOG.8X and LC&lt;Id&gt;.8X hold, written with BinaryFormatter by
 ''' Compiler8x and read back through the same classes by the offline simulator. Arrays grown with
 ''' ReDim Preserve start as Nothing and are used from index 1; the fixed answer and item slots are
 ''' indexed 1 to 7 and 1 to 10.
