@@ -150,9 +150,8 @@ Public Class Services
                                                     ' PID is the highest row Id within that locality,
                                                     ' and it is the row whose settings and content are
                                                     ' exported, and it identifies the localized course.
-                                                    ' Rows come back in LocalityName order,
-                                                    ' which fixes the order of localized courses in the
-                                                    ' catalog.
+                                                    ' Rows come back in LocalityName order, which fixes
+                                                    ' the order of localized courses in the catalog.
                                                     Using cmdComm3 As New SqlCommand("SELECT MAX(Id) AS PID, MAX(LocalityId) as LocalizedCourseId FROM P_LocalizedCourse WHERE CourseId = " & CInt(rsProducts("CourseId" + Format(intCount, "00"))) & " AND (TargetSimulator = 1) GROUP BY LocalityId ORDER BY MAX(LocalityName) ", CN3)
                                                         Using rsLocalizedCourse As SqlDataReader = cmdComm3.ExecuteReader()
                                                             Do While rsLocalizedCourse.Read
@@ -610,8 +609,8 @@ Public Class Services
                             ' hierarchy.
                             Using cmdComm3 = New SqlCommand("SELECT Id, EnglishName, SpanishName, NodeTypeName, DataTableName, Ordinal, Depth FROM P_Node WHERE (ParentLocalizedCourseId = " & LCId & ") ORDER BY Ordinal", CN3)
                                 Using rsNode As SqlDataReader = cmdComm3.ExecuteReader
-                                    ' The counters listed here, the open group and the two index arrays restart
-                                    ' for each localized course.
+                                    ' The counters listed here, the open group and the two index
+                                    ' arrays restart for each localized course.
                                     mLocalizedCourse = New Serializer.LocalizedCourse8x
                                     LCTopicsCounter = 0
                                     LCQuestionsCounter = 0
